@@ -138,6 +138,11 @@ Public Class MainForm
             Return showRoots.Checked
         End Get
     End Property
+    ''' <summary>
+    ''' Zeros, stationary and inflection candidates of the last numerical study, which the plot
+    ''' marks while Punti notevoli is checked.
+    ''' </summary>
+    Public ReadOnly Property NotablePoints As New List(Of Double)()
 
     ''' <summary>
     ''' True only for a real number, not NaN or either infinity.
@@ -222,12 +227,14 @@ Public Class MainForm
         Try
             engine = New ExpressionEngine(input.Text)
             graph.Engine = engine
+            NotablePoints.Clear()
             Dim a = MinX, b = MaxX
             ' Checked before any search so FindZeros never gets a zero or negative slice width.
             If a >= b Then Throw New ArgumentException("X min deve essere minore di X max.")
             Dim zeros = FindZeros(AddressOf F, a, b)
             Dim stationary = FindZeros(AddressOf FirstDerivative, a, b)
             Dim inflections = FindZeros(AddressOf SecondDerivative, a, b)
+            NotablePoints.AddRange(zeros.Concat(stationary).Concat(inflections))
             Dim st As New StringBuilder()
             st.AppendLine("FUNCTION STUDY STUDIO 1.2") : st.AppendLine("Ing. Marco Bianchi") : st.AppendLine(New String("═"c, 49))
             st.AppendLine("f(x) = " & input.Text) : st.AppendLine("Intervallo numerico: [" & Fmt(a) & "; " & Fmt(b) & "]") : st.AppendLine()

@@ -83,6 +83,13 @@ Public Class PlotPanel
         DrawCurve(g, plot, lo, hi, minY, maxY, px, py, Function(x) Engine.Evaluate(x), Color.FromArgb(26, 95, 186), 2.5F)
         If ParentFormRef.Derivative1 Then DrawCurve(g, plot, lo, hi, minY, maxY, px, py, AddressOf ParentFormRef.FirstDerivative, Color.DarkOrange, 1.7F)
         If ParentFormRef.Derivative2 Then DrawCurve(g, plot, lo, hi, minY, maxY, px, py, AddressOf ParentFormRef.SecondDerivative, Color.MediumPurple, 1.7F)
+        If ParentFormRef.ShowPoints Then
+            ' Each notable point inside the range is a dot on the f(x) curve.
+            For Each x In ParentFormRef.NotablePoints.Where(Function(v) v >= lo AndAlso v <= hi)
+                Dim y = Engine.Evaluate(x)
+                If Finite(y) Then g.FillEllipse(Brushes.Crimson, px(x) - 4, py(y) - 4, 8, 8)
+            Next
+        End If
 
         Using title As New SolidBrush(Color.FromArgb(25, 56, 88))
             g.DrawString("f(x) = " & EngineText(), New Font("Segoe UI", 10, FontStyle.Bold), title, 62, 4)

@@ -56,4 +56,24 @@ Public Class JobTests
             Assert.False(SameImage(withD1, Plot(form)))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PuntiNotevoliMarksThePointsOfTheLastStudy()
+        Using form = Open()
+            Study(form, "x^3-3*x", "STUDIO COMPLETO")
+            Dim marked = Plot(form)
+            Check(form, "Punti notevoli").Checked = False
+            Dim plain = Plot(form)
+            ' PlotPanel maps [-10; 10] onto the columns from 58 to Width - 27.
+            Dim differs = Function(x As Double)
+                              Dim column = CInt(58 + (x + 10) / 20 * (marked.Width - 85))
+                              Return Enumerable.Range(0, marked.Height).Any(Function(y) marked.GetPixel(column, y) <> plain.GetPixel(column, y))
+                          End Function
+            Assert.True(differs(-1))
+            Assert.True(differs(0))
+            Assert.False(differs(5))
+            Check(form, "Punti notevoli").Checked = True
+            Assert.True(SameImage(marked, Plot(form)))
+        End Using
+    End Sub
 End Class
