@@ -261,8 +261,8 @@ Public NotInheritable Class AnalyticEngine
         For i As Integer = 0 To bounds.Count - 2
             Dim a As Double = bounds(i), b As Double = bounds(i + 1)
             ' Each interval is sampled at its midpoint, or one step of max(1, 10% of the cut)
-            ' beyond an outer cut. Cuts -2 and 3 sample -3, 0.5 and 4.
-            Dim t As Double = If(Double.IsNegativeInfinity(a), b - Math.Max(1, Math.Abs(b) * 0.1), If(Double.IsPositiveInfinity(b), a + Math.Max(1, Math.Abs(a) * 0.1), (a + b) / 2))
+            ' beyond an outer cut, or at 0 when there is no cut. Cuts -2 and 3 sample -3, 0.5 and 4.
+            Dim t As Double = If(Double.IsNegativeInfinity(a), If(Double.IsPositiveInfinity(b), 0, b - Math.Max(1, Math.Abs(b) * 0.1)), If(Double.IsPositiveInfinity(b), a + Math.Max(1, Math.Abs(a) * 0.1), (a + b) / 2))
             Dim den As Double = Eval(d, t)
             Dim y As Double = Eval(n, t) / den
             Dim sign As String = If(y > 0, "+", If(y < 0, "-", "0"))
@@ -343,7 +343,7 @@ Public NotInheritable Class AnalyticEngine
         sb.AppendLine()
         sb.AppendLine("1. DOMINIO")
         sb.AppendLine("Condizione: " & Poly(rational.Denominator) & " ≠ 0")
-        sb.AppendLine("D = ℝ" & If(dens.Count = 0, "", " \\ {" & RootsText(dens) & "}"))
+        sb.AppendLine("D = ℝ" & If(dens.Count = 0, "", " \ {" & RootsText(dens) & "}"))
         sb.AppendLine("I punti esclusi restano esclusi anche se numeratore e denominatore si semplificano.")
         sb.AppendLine()
         sb.AppendLine("2. INTERSEZIONI CON GLI ASSI")

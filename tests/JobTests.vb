@@ -27,6 +27,7 @@ Public Class JobTests
     Public Sub StudioAnaliticoFindsAsymptotes()
         Using form = Open()
             Dim text = Study(form, "(x^2-1)/(x^2-4)", "STUDIO ANALITICO")
+            Assert.Contains("D = ℝ \ {-2; 2}", text)
             Assert.Contains("Asintoto verticale: x = -2", text)
             Assert.Contains("Asintoto verticale: x = 2", text)
             Assert.Contains("Asintoto orizzontale per x→±∞: y = 1", text)

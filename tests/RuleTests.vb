@@ -38,6 +38,11 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub AnalyticSignTableSamplesTheWholeLine()
+        Assert.Contains("Tabella del segno (− / +):" & Environment.NewLine & "  (-∞; +∞) : +", New AnalyticEngine("x^2+1").Study())
+    End Sub
+
+    <Fact>
     Public Sub SymbolicEngineListsDomainConditions()
         Dim text = New SymbolicEngine("ln(x)+sqrt(x-1)+1/(x-2)").Study()
         Assert.Contains("  x > 0", text)
