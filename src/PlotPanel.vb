@@ -91,8 +91,8 @@ Public Class PlotPanel
             Next
         End If
 
-        Using title As New SolidBrush(Color.FromArgb(25, 56, 88))
-            g.DrawString("f(x) = " & EngineText(), New Font("Segoe UI", 10, FontStyle.Bold), title, 62, 4)
+        Using title As New SolidBrush(Color.FromArgb(25, 56, 88)), titleFont As New Font("Segoe UI", 10, FontStyle.Bold)
+            g.DrawString("f(x) = " & EngineText(), titleFont, title, 62, 4)
         End Using
     End Sub
 

@@ -113,13 +113,13 @@ Public NotInheritable Class SymbolicEngine
   End Function
 
   ''' <summary>
-  ''' Simplifies bottom-up and reassigns each node's children in place. Diff builds results from
-  ''' nodes of the tree it differentiates, so those shared subtrees are rewritten too.
+  ''' Simplifies bottom-up into new nodes. Diff builds results from nodes of the tree it
+  ''' differentiates, so those shared subtrees are left as they are.
   ''' </summary>
   Private Shared Function S(n As ExpressionNode) As ExpressionNode
     If n Is Nothing Then Return Nothing
     If n.Operation = "num" OrElse n.Operation = "var" Then Return n
-    n.Left = S(n.Left) : n.Right = S(n.Right)
+    n = New ExpressionNode(n.Operation, S(n.Left), S(n.Right), n.Val)
     If n.Operation = "neg" Then
       If IsNum(n.Left, 0) Then Return Num("0")
       If n.Left.Operation = "neg" Then Return n.Left.Left
