@@ -116,10 +116,10 @@ Public NotInheritable Class SymbolicEngine
   ''' Simplifies bottom-up into new nodes. Diff builds results from nodes of the tree it
   ''' differentiates, so those shared subtrees are left as they are.
   ''' </summary>
-  Private Shared Function S(n As ExpressionNode) As ExpressionNode
+  Private Shared Function Simplify(n As ExpressionNode) As ExpressionNode
     If n Is Nothing Then Return Nothing
     If n.Operation = "num" OrElse n.Operation = "var" Then Return n
-    n = New ExpressionNode(n.Operation, S(n.Left), S(n.Right), n.Val)
+    n = New ExpressionNode(n.Operation, Simplify(n.Left), Simplify(n.Right), n.Val)
     If n.Operation = "neg" Then
       If IsNum(n.Left, 0) Then Return Num("0")
       If n.Left.Operation = "neg" Then Return n.Left.Left
@@ -164,26 +164,26 @@ Public NotInheritable Class SymbolicEngine
     Select Case n.Operation
       Case "num" : Return Num("0")
       Case "var" : Return Num("1")
-      Case "neg" : Return S(New ExpressionNode("neg", Diff(u)))
-      Case "+", "-" : Return S(Bin(n.Operation, Diff(u), Diff(v)))
+      Case "neg" : Return Simplify(New ExpressionNode("neg", Diff(u)))
+      Case "+", "-" : Return Simplify(Bin(n.Operation, Diff(u), Diff(v)))
       Case "*"
         du = Diff(u) : dv = Diff(v) : r = Bin("+", Bin("*", du, v), Bin("*", u, dv))
-        steps.Add("Prodotto: (u·v)' = u'·v + u·v' per " & n.ToString) : Return S(r)
+        steps.Add("Prodotto: (u·v)' = u'·v + u·v' per " & n.ToString) : Return Simplify(r)
       Case "/"
         du = Diff(u) : dv = Diff(v) : r = Bin("/", Bin("-", Bin("*", du, v), Bin("*", u, dv)), Bin("^", v, Num("2")))
-        steps.Add("Quoziente: (u/v)' = (u'·v-u·v')/v² per " & n.ToString) : Return S(r)
+        steps.Add("Quoziente: (u/v)' = (u'·v-u·v')/v² per " & n.ToString) : Return Simplify(r)
       Case "^"
         Dim k As Double
         If v.Operation = "num" AndAlso Double.TryParse(v.Val, NumberStyles.Float, CultureInfo.InvariantCulture, k) Then
           ' Used only for a literal numeric exponent. For example, x^3 gives 3*x^2*1, which
           ' simplifies to (3*(x^2)).
           r = Bin("*", Bin("*", Num(v.Val), Bin("^", u, Num((k - 1).ToString("G12", CultureInfo.InvariantCulture)))), Diff(u))
-          steps.Add("Potenza: (u^n)' = n·u^(n-1)·u' per " & n.ToString) : Return S(r)
+          steps.Add("Potenza: (u^n)' = n·u^(n-1)·u' per " & n.ToString) : Return Simplify(r)
         End If
         ' Any other exponent, including pi and e, uses u^v·[v'·ln(u) + v·u'/u]. The node n itself
         ' is reused as the u^v factor.
         r = Bin("*", n, Bin("+", Bin("*", Diff(v), New ExpressionNode("func", u, literal:="ln")), Bin("*", v, Bin("/", Diff(u), u))))
-        steps.Add("Potenza generale: (u^v)' = u^v·[v' ln(u)+v u'/u]") : Return S(r)
+        steps.Add("Potenza generale: (u^v)' = u^v·[v' ln(u)+v u'/u]") : Return Simplify(r)
       Case "func"
         ' The inner derivative is computed first, so rules inside u are logged before this chain
         ' step.
@@ -195,7 +195,7 @@ Public NotInheritable Class SymbolicEngine
           ' "log" is treated as the natural logarithm, with the same derivative and domain
           ' condition as ln.
           Case "ln", "log" : r = Bin("/", Num("1"), u)
-          ' ln(10) stays symbolic because S never evaluates functions.
+          ' ln(10) stays symbolic because Simplify never evaluates functions.
           Case "log10" : r = Bin("/", Num("1"), Bin("*", u, New ExpressionNode("func", Num("10"), literal:="ln")))
           Case "exp" : r = New ExpressionNode("func", u, literal:="exp")
           Case "sqrt" : r = Bin("/", Num("1"), Bin("*", Num("2"), New ExpressionNode("func", u, literal:="sqrt")))
@@ -210,7 +210,7 @@ Public NotInheritable Class SymbolicEngine
           Case Else : Throw New NotSupportedException("Derivata simbolica non supportata per " & n.Val)
         End Select
         steps.Add("Catena: [" & n.Val & "(u)]' = [" & n.Val & "]'(u)·u', con u=" & u.ToString)
-        Return S(Bin("*", r, du))
+        Return Simplify(Bin("*", r, du))
     End Select
     Throw New NotSupportedException("Operatore non supportato")
   End Function
@@ -249,8 +249,8 @@ Public NotInheritable Class SymbolicEngine
     If pos <> src.Length Then Throw New ArgumentException("Espressione non riconosciuta")
     ' The first-derivative log is copied before clearing, so the two derivative sections stay
     ' separate.
-    Dim d1raw = S(Diff(fx)), diffSteps = steps.ToList() : steps.Clear()
-    Dim d2 = S(Diff(d1raw))
+    Dim d1 = Simplify(Diff(fx)), diffSteps = steps.ToList() : steps.Clear()
+    Dim d2 = Simplify(Diff(d1))
     Dim domainItems As New List(Of String) : Conditions(fx, domainItems)
 
     Dim sb As New StringBuilder
@@ -265,7 +265,7 @@ Public NotInheritable Class SymbolicEngine
     sb.AppendLine("Le condizioni vanno risolte e intersecate; non sono il dominio già risolto.") : sb.AppendLine()
     sb.AppendLine("2. DERIVATA PRIMA")
     For Each v In diffSteps.Distinct() : sb.AppendLine("  • " & v) : Next
-    sb.AppendLine("f'(x) = " & d1raw.ToString) : sb.AppendLine()
+    sb.AppendLine("f'(x) = " & d1.ToString) : sb.AppendLine()
     sb.AppendLine("3. DERIVATA SECONDA")
     ' At most 18 distinct steps are listed for the second derivative.
     For Each v In steps.Distinct().Take(18) : sb.AppendLine("  • " & v) : Next
