@@ -8,5 +8,5 @@ Partial Class MainForm
     Private ReadOnly graph As New PlotPanel()
     Private ReadOnly showD1 As New CheckBox()
     Private ReadOnly showD2 As New CheckBox()
-    Private ReadOnly showRoots As New CheckBox()
+    Private ReadOnly showNotable As New CheckBox()
 End Class

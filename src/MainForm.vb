@@ -84,11 +84,11 @@ Public Class MainForm
         Dim checks As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .WrapContents = False, .AutoScroll = True}
         graphSide.Controls.Add(checks, 0, 0)
         checks.Controls.Add(New Label() With {.Text = "X min", .AutoSize = True, .Margin = New Padding(3, 15, 2, 0), .ForeColor = gold})
-        SetupNumeric(xminBox, CDec(-10)) : checks.Controls.Add(xminBox)
+        SetupNumeric(xminBox, -10) : checks.Controls.Add(xminBox)
         checks.Controls.Add(New Label() With {.Text = "X max", .AutoSize = True, .Margin = New Padding(8, 15, 2, 0), .ForeColor = gold})
-        SetupNumeric(xmaxBox, CDec(10)) : checks.Controls.Add(xmaxBox)
-        showD1.Text = "f'(x)" : showD2.Text = "f''(x)" : showRoots.Text = "Punti notevoli" : showRoots.Checked = True
-        For Each c In {showD1, showD2, showRoots}
+        SetupNumeric(xmaxBox, 10) : checks.Controls.Add(xmaxBox)
+        showD1.Text = "f'(x)" : showD2.Text = "f''(x)" : showNotable.Text = "Punti notevoli" : showNotable.Checked = True
+        For Each c In {showD1, showD2, showNotable}
             c.AutoSize = True : c.ForeColor = Color.White : c.Margin = New Padding(8, 13, 0, 0)
             AddHandler c.CheckedChanged, Sub() graph.Invalidate()
             checks.Controls.Add(c)
@@ -123,19 +123,19 @@ Public Class MainForm
             Return CDbl(xmaxBox.Value)
         End Get
     End Property
-    Public ReadOnly Property Derivative1 As Boolean
+    Public ReadOnly Property ShowFirstDerivative As Boolean
         Get
             Return showD1.Checked
         End Get
     End Property
-    Public ReadOnly Property Derivative2 As Boolean
+    Public ReadOnly Property ShowSecondDerivative As Boolean
         Get
             Return showD2.Checked
         End Get
     End Property
     Public ReadOnly Property ShowPoints As Boolean
         Get
-            Return showRoots.Checked
+            Return showNotable.Checked
         End Get
     End Property
     ''' <summary>

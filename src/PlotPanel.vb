@@ -81,8 +81,8 @@ Public Class PlotPanel
         End Using
 
         DrawCurve(g, plot, lo, hi, minY, maxY, px, py, Function(x) Engine.Evaluate(x), Color.FromArgb(26, 95, 186), 2.5F)
-        If ParentFormRef.Derivative1 Then DrawCurve(g, plot, lo, hi, minY, maxY, px, py, AddressOf ParentFormRef.FirstDerivative, Color.DarkOrange, 1.7F)
-        If ParentFormRef.Derivative2 Then DrawCurve(g, plot, lo, hi, minY, maxY, px, py, AddressOf ParentFormRef.SecondDerivative, Color.MediumPurple, 1.7F)
+        If ParentFormRef.ShowFirstDerivative Then DrawCurve(g, plot, lo, hi, minY, maxY, px, py, AddressOf ParentFormRef.FirstDerivative, Color.DarkOrange, 1.7F)
+        If ParentFormRef.ShowSecondDerivative Then DrawCurve(g, plot, lo, hi, minY, maxY, px, py, AddressOf ParentFormRef.SecondDerivative, Color.MediumPurple, 1.7F)
         If ParentFormRef.ShowPoints Then
             ' Each notable point inside the range is a dot on the f(x) curve.
             For Each x In ParentFormRef.NotablePoints.Where(Function(v) v >= lo AndAlso v <= hi)
